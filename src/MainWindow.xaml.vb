@@ -99,6 +99,7 @@ Class MainWindow
         'Then call any functions required for startup
         If Opt.ResetRequired Then
             'Gather the statistics of all games played
+            ResetGameSessions()
             ResetPlayerAbilities()
 
             ' The flag is cleared so the replay runs only once; the cleared value is written at

@@ -181,6 +181,7 @@ Public Class RegisterClass
         ' Names are rebuilt from the whole ID list after every arrival. This happens, and the
         ' event is raised, even when AddPlayer returns False for a player already present.
         CurrentSession.PlayerNames = Opt.GetPlayerNameByID(CurrentSession.PlayerList)
+        Player.Registered = True
         RaiseEvent RegisterArrive(Me, Player)
     End Sub
 
@@ -192,6 +193,7 @@ Public Class RegisterClass
         ' Names are rebuilt and RegisterLeave is raised even when RemovePlayer returns False
         ' for a player not present.
         CurrentSession.PlayerNames = Opt.GetPlayerNameByID(CurrentSession.PlayerList)
+        Player.Registered = False
         RaiseEvent RegisterLeave(Me, Player)
     End Sub
 

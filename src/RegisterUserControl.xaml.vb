@@ -83,7 +83,9 @@ Public Class RegisterUserControl
     End Sub
 
     Private Sub NewSessionButton_Click(sender As Object, e As RoutedEventArgs) Handles NewSessionButton.Click
-
+        Register.CurrentSession = Register.GetCurrentSession()
+        CurrentSessionBorder.DataContext = Register.CurrentSession
+        SessionsListBox.SelectedItem = Register.CurrentSession
     End Sub
 
     Private Sub ReportMailButton_Click(sender As Object, e As RoutedEventArgs) Handles ReportMailButton.Click
