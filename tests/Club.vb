@@ -30,6 +30,20 @@ Friend Class Club
         Next
     End Sub
 
+    ''' <summary>
+    ''' A singles game on a court of its own, chosen, started, scored 21:10, finished and closed.
+    ''' </summary>
+    Public Sub PlaySingles(PlayNameA As String, PlayNameB As String)
+        Dim Court As CourtClass = TheBench.CreateCourt()
+        Court.Player1 = Player(PlayNameA)
+        Court.Player2 = Player(PlayNameB)
+        Court.GameStart()
+        Court.ScoreA = 21
+        Court.ScoreB = 10
+        Court.GameFinish()
+        Court.CloseCourt()
+    End Sub
+
     Private Sub Register_RegisterArrive(ByRef sender As Object, ByRef Player As PlayerClass) Handles Register.RegisterArrive
         TheBench.JoinBench(Player)
     End Sub
