@@ -56,3 +56,14 @@ Friend Class Club
         GamesFinished += 1
     End Sub
 End Class
+
+Friend Module TestFolder
+    ''' <summary>
+    ''' A new empty folder of the calling test's own under the temporary folder.
+    ''' </summary>
+    Public Function NewTestFolder() As String
+        Dim Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "GameOnTests", Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(Folder)
+        Return Folder
+    End Function
+End Module

@@ -3,16 +3,10 @@ Imports Xunit
 
 Public Class OptionsLibraryTests
 
-    Private Shared Function NewFolder() As String
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "GameOnTests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        Return Folder
-    End Function
-
     <Fact>
     Public Sub ClubDataIsSavedAndLoadedBackAsMainWindowDoesIt()
         Dim OptLib As New OptionsLibraryWPFClass
-        OptLib.Filename = Path.Combine(NewFolder(), "GameOn_Data.xml")
+        OptLib.Filename = Path.Combine(NewTestFolder(), "GameOn_Data.xml")
 
         ' First start: no data file yet, so Load keeps the new options and the next Save creates it.
         Dim Opt As New OptionsClass

@@ -14,8 +14,7 @@ Public Class OptionsTests
 
     <Fact>
     Public Sub NewTournamentGetsItsOwnFolderWithClonedDataExeAndHelp()
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "GameOnTests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
+        Dim Folder As String = NewTestFolder()
         Dim OptLib As New OptionsLibraryWPFClass With {
             .Filename = Path.Combine(Folder, "GameOn_Data.xml"),
             .ExeFilename = Path.Combine(Folder, "GameOn.exe"),

@@ -32,8 +32,7 @@ Public Class SendMailTests
 
     <Fact>
     Public Sub ReportMailIsDeliveredThroughTheClubsSmtpServer()
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "GameOnTests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
+        Dim Folder As String = NewTestFolder()
         Dim MailDir As String = Path.Combine(Folder, "maildir")
         Run("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout key.pem -out cert.pem -days 2 -subj /CN=localhost", Folder).WaitForExit()
         ' aiosmtpd from its command line, with its login check set to accept the club's credentials.
