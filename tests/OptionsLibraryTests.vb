@@ -9,19 +9,15 @@ Public Class OptionsLibraryTests
         OptLib.Filename = Path.Combine(NewTestFolder(), "GameOn_Data.xml")
 
         ' First start: no data file yet, so Load keeps the new options and the next Save creates it.
-        Dim Opt As New OptionsClass
+        Dim Club As New Club("Ann", "Bob")
+        Dim Opt As OptionsClass = Club.Opt
         Assert.False(OptLib.Load(Opt))
         Assert.Equal("File does not exist: " & OptLib.Filename, OptLib.ErrorMessage)
 
         Opt.ClubName = "Shuttlers"
-        Dim Ann As New PlayerClass(Opt.GetNextPlayerID, "Ann", "Lee") With {.PlayName = "Ann"}
-        Dim Bob As New PlayerClass(Opt.GetNextPlayerID, "Bob", "Roe") With {.PlayName = "Bob"}
-        Opt.Players.Add(Ann)
-        Opt.Players.Add(Bob)
-        Dim Register As New RegisterClass(Opt)
-        Register.PlayerArrive(Ann)
-        Dim Bench As New TheBenchClass(Opt)
-        Bench.CreateCourt()
+        Dim Ann As PlayerClass = Club.Player("Ann"), Bob As PlayerClass = Club.Player("Bob")
+        Club.Arrive("Ann")
+        Club.TheBench.CreateCourt()
         Opt.Games.Add(New GameClass("Court 1", New List(Of PlayerClass) From {Ann}, New List(Of PlayerClass) From {Bob}, 21, 15))
         Opt.Finance.IncomeItems.Add(New FinanceClass.FinanceItemClass With {.Name = "Fees", .Value = 4, .Quantity = 3})
         Opt.Tourney.Name = "Spring Open"
