@@ -95,7 +95,7 @@ Public Class AbilityCanvasClass
         'Labels the axis and
         'Works out how big the actual labels are so the space for the 
         DrawGraphFrame()
-        DrawAbility(PlayerID)
+        If TargetCanvas.Width > 0 AndAlso TargetCanvas.Height > 0 Then DrawAbility(PlayerID)
 
         Return True
 
@@ -360,8 +360,9 @@ Public Class AbilityCanvasClass
         'if the canvas has been rnderedd then this has no effect
         'This needs to be caled before using any dimnsions of the canvas
 
-        If Double.IsNaN(TargetCanvas.Width) Then TargetCanvas.Width = TargetCanvas.ActualWidth
-        If Double.IsNaN(TargetCanvas.Height) Then TargetCanvas.Height = TargetCanvas.ActualHeight
+        'A canvas not laid out yet has no actual size, and is left unset until it has one
+        If Double.IsNaN(TargetCanvas.Width) AndAlso TargetCanvas.ActualWidth > 0 Then TargetCanvas.Width = TargetCanvas.ActualWidth
+        If Double.IsNaN(TargetCanvas.Height) AndAlso TargetCanvas.ActualHeight > 0 Then TargetCanvas.Height = TargetCanvas.ActualHeight
 
     End Sub
 
@@ -458,8 +459,8 @@ Public Class AbilityCanvasClass
         'Check the width and set it if it is not set
         CheckCanvasSize()
 
-        'If the canvas has no width then there is no way to draw onto it
-        If TargetCanvas.Width = 0 Then Exit Sub
+        'If the canvas has no width or height (or neither is set yet) then there is no way to draw onto it
+        If Not (TargetCanvas.Width > 0 AndAlso TargetCanvas.Height > 0) Then Exit Sub
 
         'Adds a silver border around the drawing surface
         TargetCanvas.Background = New SolidColorBrush(Colors.Silver)

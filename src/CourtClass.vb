@@ -334,6 +334,7 @@ Public Class CourtClass
         ' An out-of-range index is ignored.
         If Index >= 0 And Index < PlayersArray.Length Then
             PlayersArray(Index) = Nothing
+            NotifyPropertyChanged("Player" & Index)
         End If
     End Sub
 

@@ -213,10 +213,10 @@ Public Class PickMeClass
     End Sub
 
     Private Sub GetPriorityPlayers()
-        ' This loop runs backwards because moving a player shrinks WaitingList. Indices below the
-        ' one just removed still point at players not yet visited.
+        ' This loop runs backwards because moving a player shrinks WaitingList. Moving a partner
+        ' from lower down removes two, so an index that has passed the end is skipped.
         For i As Integer = WaitingList.Count - 1 To 0 Step -1
-            If WaitingList(i).Priority Then
+            If i < WaitingList.Count AndAlso WaitingList(i).Priority Then
                 MovePlayerToPickList(i)
             End If
         Next

@@ -237,12 +237,19 @@ Public Class TheBenchClass
     Private Sub Court_Closed(ByVal Court As CourtClass)
         RaiseEvent CourtClosed(Me, Court)
         Opt.Courts.Remove(Court)
+        ' Players left on the closed court are free for picking again.
+        TagPlayersOnCourts()
         Court = Nothing
     End Sub
 
     Private Sub Court_NeedEligiblePlayers(ByVal Court As CourtClass, ByRef Players As List(Of PlayerClass))
         'Update the EligiblePlayers for the court.
         Players = GetEligiblePlayers()
+        ' The court's own players stay on offer, so the boxes that show them keep their selection.
+        For Each Player In Court.Players
+            If Player IsNot Nothing AndAlso Not Players.Contains(Player) Then Players.Add(Player)
+        Next
+        Players.Sort()
     End Sub
 
     Private Sub Court_NeedDoubles(ByVal Court As CourtClass, ByRef Players As List(Of PlayerClass), ByRef Comment As String)

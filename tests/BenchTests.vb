@@ -156,6 +156,41 @@ Public Class BenchTests
     End Sub
 
     <Fact>
+    Public Sub DoublesPickTakesAPriorityPlayerLastInTheListWithHisPartnerFirst()
+        Dim Club As New Club("Ann", "Bob", "Cat", "Dan", "Eve")
+        Club.Player("Eve").Partner = "Ann"
+        Club.Arrive("Ann", "Bob", "Cat", "Dan", "Eve")
+        Club.PlaySingles("Ann", "Bob")
+        Club.PlaySingles("Cat", "Dan")
+        Assert.Equal({"Eve"}, Club.TheBench.PlayersRegistered.Where(Function(P) P.Priority).Select(Function(P) P.PlayName))
+
+        Dim Court As CourtClass = Club.TheBench.CreateCourt()
+        Assert.True(Court.PickDoubles())
+        Dim EvesTeam As List(Of PlayerClass) = If(Court.TeamA.Contains(Club.Player("Eve")), Court.TeamA, Court.TeamB)
+        Assert.Contains(Club.Player("Ann"), EvesTeam)
+    End Sub
+
+    <Fact>
+    Public Sub CourtOffersItsOwnPlayersAndClosingItGivesThemBackToPicking()
+        Dim Club As New Club("Ann", "Bob", "Cat", "Dan")
+        Club.Arrive("Ann", "Bob", "Cat", "Dan")
+        Dim Court As CourtClass = Club.TheBench.CreateCourt()
+        Dim Other As CourtClass = Club.TheBench.CreateCourt()
+        Court.Player1 = Club.Player("Ann")
+        Court.Player2 = Club.Player("Bob")
+        Other.Player1 = Club.Player("Cat")
+
+        ' As a player box opens: this court's players stay on offer, the other court's do not.
+        Court.GetOtherPlayers()
+        Assert.Equal({"Ann", "Bob", "Dan"}, Court.OtherPlayers.Select(Function(P) P.PlayName))
+
+        Assert.True(Court.GameStart() < 0)
+        Court.GameAbandon()
+        Assert.True(Court.CloseCourt())
+        Assert.Equal({"Ann", "Bob", "Dan"}, Club.TheBench.GetEligiblePlayers().Select(Function(P) P.PlayName))
+    End Sub
+
+    <Fact>
     Public Sub SortingHatRefusesTeamsThatBreakThePickOptions()
         Dim Club As New Club("Ann", "Bob", "Cat", "Dan")
         Dim Ann As PlayerClass = Club.Player("Ann"), Bob As PlayerClass = Club.Player("Bob")
