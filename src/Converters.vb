@@ -6,12 +6,12 @@ Imports System.Globalization
 Public Class MoneyConverter : Implements IValueConverter
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
-        Return CDbl(value).ToString("C", culture)
+        Return CDbl(value).ToString("C", CultureInfo.CurrentCulture)
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
         Dim Result As Double
-        If Double.TryParse(CStr(value), NumberStyles.Currency, culture, Result) Then Return Result
+        If Double.TryParse(CStr(value), NumberStyles.Currency, CultureInfo.CurrentCulture, Result) Then Return Result
         Return DependencyProperty.UnsetValue
     End Function
 

@@ -162,8 +162,9 @@ Class MainWindow
     Private Sub ResetPlayerAbilities()
         'reset the player abilities from scratch
         For Each P As PlayerClass In Opt.Players
-            ' Clear each player's stats first so the replay starts from nothing.
+            ' Clear each player's stats and session first so the replay starts from nothing.
             P.ResetStats()
+            P.CurrentSessionID = 0
         Next
 
         'now work through the list of games

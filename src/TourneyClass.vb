@@ -235,7 +235,7 @@ Public Class TourneyClass
         'create a new database with the same players, but zero tournament scores
         CloneDatabase()
 
-        'create new folder and copy of database, exe, help files
+        'create new folder and copy of database, exe, help and icon files
         CreateFolderAndFiles()
 
         'done
@@ -425,6 +425,12 @@ Public Class TourneyClass
         Dim HelpFolder As String = System.IO.Path.Combine(NewFolder, HelpFile)
         System.IO.File.Copy(OptLib.HelpFilename, HelpFolder, True)
         Me.AddToLog("Created help: " + HelpFolder)
+
+        'copy the icon library the exe loads to new folder
+        Dim IconsFile As String = "MahApps.Metro.IconPacks.Material.dll"
+        Dim IconsFolder As String = System.IO.Path.Combine(NewFolder, IconsFile)
+        System.IO.File.Copy(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(OptLib.ExeFilename), IconsFile), IconsFolder, True)
+        Me.AddToLog("Created icons: " + IconsFolder)
 
     End Sub
 End Class

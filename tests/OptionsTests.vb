@@ -21,6 +21,7 @@ Public Class OptionsTests
             .HelpFilename = Path.Combine(Folder, "GameOn.pdf")}
         File.WriteAllText(OptLib.ExeFilename, "exe")
         File.WriteAllText(OptLib.HelpFilename, "help")
+        File.WriteAllText(Path.Combine(Folder, "MahApps.Metro.IconPacks.Material.dll"), "icons")
 
         Dim Club As New Club("Ann", "Bob")
         Dim Opt As OptionsClass = Club.Opt
@@ -36,6 +37,7 @@ Public Class OptionsTests
         Dim NewFolder As String = Path.Combine(Folder, "Spring_Open")
         Assert.Equal("exe", File.ReadAllText(Path.Combine(NewFolder, "GameOn.exe")))
         Assert.Equal("help", File.ReadAllText(Path.Combine(NewFolder, "GameOn.pdf")))
+        Assert.Equal("icons", File.ReadAllText(Path.Combine(NewFolder, "MahApps.Metro.IconPacks.Material.dll")))
         Dim Tour As New OptionsClass
         Dim TourLib As New OptionsLibraryWPFClass With {.Filename = Path.Combine(NewFolder, "GameOn_Data.xml")}
         Assert.True(TourLib.Load(Tour), TourLib.ErrorMessage)
@@ -48,7 +50,7 @@ Public Class OptionsTests
 
         Assert.False(Opt.Tourney.Active)
         Assert.Equal(1, Club.Player("Ann").GamesWon)
-        For Each Logged As String In {"Cloned 2 players", "Created folder: " & NewFolder, "Created database: ", "Created exe: ", "Created help: ", "Complete - run the tournament from the new folder"}
+        For Each Logged As String In {"Cloned 2 players", "Created folder: " & NewFolder, "Created database: ", "Created exe: ", "Created help: ", "Created icons: ", "Complete - run the tournament from the new folder"}
             Assert.Contains(Logged, Opt.Tourney.Log)
         Next
 
