@@ -302,43 +302,43 @@ Public Class JadeClass
                     Case ShredLevel.Low
                         ' 1 Overwrite. (All zeroes.)
                         ShredData(ShredMethod.Zero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                     Case ShredLevel.Medium
                         ' 3 Overwrites. (Zero, Random, Ones.)
                         ShredData(ShredMethod.Zero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Random)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Ones)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                     Case ShredLevel.High
                         ' 5 Overwrites. (Zero, Random, Ones, Random, Zero.)
                         ShredData(ShredMethod.Zero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Random)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Ones)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Random)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Zero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                     Case ShredLevel.Paranoid
                         ' 7 Overwrites (OneZero, Zero, Ones, Random, Zero, Ones, Random.)
                         ShredData(ShredMethod.OneZero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Zero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Ones)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Random)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Zero)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Ones)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                         ShredData(ShredMethod.Random)
-                        WriteDataToFile(FilePath)
+                        If Not WriteDataToFile(FilePath) Then Exit Try
                 End Select
                 ShredFile = True
             Catch ex As Exception
@@ -349,8 +349,8 @@ Public Class JadeClass
             ' Cannot find file.
             ShredFile = False
         End If
-        ' Finally, delete the file.
-        System.IO.File.Delete(FilePath)
+        ' Finally, delete the file, once every overwrite has been written.
+        If ShredFile Then System.IO.File.Delete(FilePath)
 
         RaiseEvent ItemComplete(TimeTaken)
 
@@ -686,6 +686,7 @@ Public Class JadeClass
         SeedLen = Len(UseThisPassword)
         If SeedLen = 0 Then
             Scape0 = SeedScape
+            PasswordHash = 0
         Else
 
             ' Create the password based scape by combining the user password with the SeedString.
@@ -695,7 +696,7 @@ Public Class JadeClass
 
                 ' Define an array to hold the combined the user password 'seeded' by the index i
                 c = Asc(Mid(UseThisPassword, i, 1)) + i
-                Scape0(i) = c
+                Scape0(i) = c And &HFF
                 CheckSum += c
 
             Next

@@ -10,6 +10,13 @@ Public Class OptionsTests
         Opt.SendMailFromPassword = New JadeClass().EncryptString("Sm4sh;it!", JadeClass.String_Method.ASCII)
         Assert.NotEqual("Sm4sh;it!", Opt.SendMailFromPassword)
         Assert.Equal("Sm4sh;it!", New JadeClass().DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII))
+
+        ' A key with accented letters works, and a reset to no key writes as a new instance does.
+        Dim Keyed As New JadeClass("Señor-ü")
+        Dim Stored As String = Keyed.EncryptString("Sm4sh;it!", JadeClass.String_Method.ASCII)
+        Assert.Equal("Sm4sh;it!", New JadeClass("Señor-ü").DecryptString(Stored, JadeClass.String_Method.ASCII))
+        Keyed.Reset("")
+        Assert.Equal(Opt.SendMailFromPassword, Keyed.EncryptString("Sm4sh;it!", JadeClass.String_Method.ASCII))
     End Sub
 
     <Fact>
