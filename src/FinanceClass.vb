@@ -390,10 +390,10 @@ Public Class FinanceClass
         ' Only the predicted and what-if balances are rounded to two decimals; Balance keeps full
         ' precision.
         BalancePredict = Math.Round(IncomePredict - ExpensePredict, 2)
-        ' The current hourly rates are the fee items' Totals, that is Value * Quantity. Player
-        ' fees scale the income side and court fees scale the expense side.
-        Dim IncomeWhatIfTotal As Double = WhatIfTotal(Income, IncomeFixedSum, PlayerHourFeeValue.Total, WhatIfIncomeDeltaValue)
-        Dim ExpenseWhatIfTotal As Double = WhatIfTotal(Expense, ExpenseFixedSum, CourtHourFeeValue.Total, WhatIfExpenseDeltaValue)
+        ' The current hourly rates are the fee items' Totals, that is Value * Quantity, or 0 when no
+        ' fee template is chosen. Player fees scale the income side and court fees the expense side.
+        Dim IncomeWhatIfTotal As Double = WhatIfTotal(Income, IncomeFixedSum, If(PlayerHourFeeValue?.Total, 0), WhatIfIncomeDeltaValue)
+        Dim ExpenseWhatIfTotal As Double = WhatIfTotal(Expense, ExpenseFixedSum, If(CourtHourFeeValue?.Total, 0), WhatIfExpenseDeltaValue)
         WhatIfBalance = Math.Round(IncomeWhatIfTotal - ExpenseWhatIfTotal, 2)
     End Sub
 
@@ -531,7 +531,8 @@ Public Class FinanceClass
     ''' Only the days not yet elapsed are rescaled, by the ratio of the changed rate to the current
     ''' rate. For example, with Fixed 200, Total 500, day 25 of a 100-day period, CurrentRate 10 and
     ''' Delta 2, the ratio is 1.2, the remaining 75 days add 300 / 25 * 1.2 * 75 = 1080, and the
-    ''' result is 1580. With Delta 0 this equals PredictTotal.
+    ''' result is 1580. With Delta 0, or a CurrentRate of 0 that no change can scale, this equals
+    ''' PredictTotal.
     ''' </summary>
     Private Function WhatIfTotal(Total As Double, Fixed As Double, CurrentRate As Double, Delta As Double) As Double
         Dim VariableSum As Double = Total - Fixed
@@ -541,7 +542,7 @@ Public Class FinanceClass
         Dim PeriodLength As Double = DateDiff(DateInterval.Day, PeriodStartValue, PeriodEndValue)
         Dim elapsed_days As Double = DateDiff(DateInterval.Day, PeriodStartValue, Today)
         If elapsed_days > 0 Then
-            Dim Ratio As Double = (CurrentRate + Delta) / CurrentRate
+            Dim Ratio As Double = If(CurrentRate = 0, 1, (CurrentRate + Delta) / CurrentRate)
             Dim PredictTotal As Double = VariableSum / elapsed_days * Ratio * (PeriodLength - elapsed_days)
             Return Fixed + VariableSum + PredictTotal
         Else

@@ -213,11 +213,11 @@ Public Class FinanceUserControl
     Private Sub CopyFinanceInfo(ByRef FromFinance As FinanceClass, ByRef ToFinance As FinanceClass)
         ToFinance.GamesCheckedDate = FromFinance.GamesCheckedDate
         ' Clone the fee templates so the archived copy does not share fee objects with the live
-        ' finance data.
-        ToFinance.CourtHourFee = FromFinance.CourtHourFee.Clone()
+        ' finance data. A fee not chosen stays Nothing.
+        ToFinance.CourtHourFee = FromFinance.CourtHourFee?.Clone()
         ToFinance.PeriodStart = FromFinance.PeriodStart
         ToFinance.PeriodEnd = FromFinance.PeriodEnd
-        ToFinance.PlayerHourFee = FromFinance.PlayerHourFee.Clone()
+        ToFinance.PlayerHourFee = FromFinance.PlayerHourFee?.Clone()
     End Sub
     Private Sub CopyFinanceItems(ByRef FromItems As ObservableCollection(Of FinanceClass.FinanceItemClass),
                                ByRef ToItems As ObservableCollection(Of FinanceClass.FinanceItemClass),

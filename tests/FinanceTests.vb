@@ -30,6 +30,12 @@ Public Class FinanceTests
         ' Income 500 + 300 / 25 * 1.2 * 75 = 1580, expense 50 + 50 / 25 * 75 = 200.
         Assert.Equal(1380.0, Finance.WhatIfBalance)
 
+        ' A court fee still at 0, or no player fee chosen, leaves its side as predicted.
+        Finance.CourtHourFee = New FinanceClass.FinanceItemClass
+        Finance.PlayerHourFee = Nothing
+        Finance.CalculateBalances()
+        Assert.Equal(Finance.BalancePredict, Finance.WhatIfBalance)
+
         Dim CSV As String() = Finance.ToCSV().Split({vbCrLf, vbLf}, StringSplitOptions.None)
         Assert.Contains("Balance,450", CSV)
         Dim IncomeAt As Integer = Array.IndexOf(CSV, "Income Items")
