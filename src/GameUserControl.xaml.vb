@@ -41,6 +41,7 @@ Public Class GameUserControl
     Public ReadOnly Property QueueCount() As Integer
         Get
             ' SendMail is Nothing until the first report send runs SetupMail.
+            If SendMail Is Nothing Then Return 0
             Return SendMail.QueueCount
         End Get
     End Property
@@ -150,10 +151,10 @@ End Class
             ' Set the color back.
             OldMarkedListBoxItem.Foreground = NormalTextBrush
 
-            ' Set the old marked game to nothing to show that none is marked now.
-            GameToDelete = Nothing
-
         End If
+
+        ' Set the old marked game to nothing to show that none is marked now.
+        GameToDelete = Nothing
 
     End Sub
 
@@ -187,6 +188,12 @@ End Class
 
                     ' Yes, delete the game.
                     Opt.Games.Remove(GameToDelete)
+
+                    ' A date with no game left leaves the dates list.
+                    If Not Opt.Games.Exists(Function(G) G.GameDate.Date = GameToDelete.GameDate.Date) Then
+                        GameDates.Remove(GameToDelete.GameDate.Date)
+                        RefreshDatesList()
+                    End If
 
                     ' Set the deleted game to nothing to show that nothing is marked now.
                     GameToDelete = Nothing
@@ -372,10 +379,9 @@ End Class
         Static IsCreated As Boolean = False
         ' Static is kept per instance, so the mail object is built once per control from the
         ' options read at that moment. Later changes to the sender, password or server are not
-        ' picked up. IsCreated is set before the object is built, so if decryption or construction
-        ' throws, no second attempt is made.
+        ' picked up. IsCreated is set once the object is built, so if decryption or construction
+        ' throws, the next send tries again.
         If IsCreated = True Then Exit Sub
-        IsCreated = True
 
         ' Create an instance of the Jade class.
         Dim URL As New JadeClass
@@ -385,6 +391,7 @@ End Class
 
         ' Create the Stylish Email object to email the reports.
         SendMail = New SendMailClass(Opt.SendMailFrom, MailFromPW, Opt.SendMailServer)
+        IsCreated = True
 
     End Sub
 
