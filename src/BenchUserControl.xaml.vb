@@ -28,7 +28,7 @@ Public Class BenchUserControl
     Call Opt.SetGridSplit(Me.BenchGrid, Opt.BenchLeftWidth, 0.2)
     ' Whenever the left column width changes, for example when the splitter is dragged, its split
     ' is saved back to the options.
-    System.ComponentModel.DependencyPropertyDescriptor.FromProperty(ColumnDefinition.WidthProperty, GetType(ItemsControl)).AddValueChanged(BenchGrid.ColumnDefinitions(0), AddressOf Me.LeftColumn_WidthChanged)
+    System.ComponentModel.DependencyPropertyDescriptor.FromProperty(ColumnDefinition.WidthProperty, GetType(ColumnDefinition)).AddValueChanged(BenchGrid.ColumnDefinitions(0), AddressOf Me.LeftColumn_WidthChanged)
     ' Setting Value raises ValueChanged, which calls SetCourtWidth and writes the width back to
     ' Opt.CourtWidth. Opt must already be assigned here for that to happen.
     CourtWidthScrollBar.Value = Opt.CourtWidth
@@ -58,7 +58,7 @@ Public Class BenchUserControl
     ' Runs backwards so that RemoveAt does not shift the indexes still to be visited.
     For Index = Me.CourtStack.Children.Count - 1 To 0 Step -1
       If DirectCast(Me.CourtStack.Children(Index), CourtUserControl).Court Is Court Then
-        Me.CourtStack.Children.RemoveAt(CInt(Index))
+        Me.RemoveCourt(DirectCast(Me.CourtStack.Children(Index), CourtUserControl))
         Me.SetCourtWidthAuto()
       End If
     Next
@@ -151,12 +151,17 @@ Public Class BenchUserControl
     Me.Opt.BenchLeftWidth = Me.Opt.GetGridSplit(Me.BenchGrid)
   End Sub
 
+  Private FittedViewportWidth As Double
   ''' <summary>
-  ''' Runs after every layout pass, so the courts are refitted to the viewport each time.
+  ''' Runs after every layout pass. The courts are refitted only when the viewport width has
+  ''' changed, so a width chosen on the scroll bar stays.
   ''' </summary>
   Private Sub BenchUserControl_LayoutUpdated(sender As Object, e As EventArgs) Handles Me.LayoutUpdated
     Me.SetToolbarIconSize()
-    Me.SetCourtWidthAuto()
+    If Me.CourtScrollViewer.ViewportWidth <> Me.FittedViewportWidth Then
+      Me.FittedViewportWidth = Me.CourtScrollViewer.ViewportWidth
+      Me.SetCourtWidthAuto()
+    End If
   End Sub
 
 End Class

@@ -35,7 +35,7 @@ Public Class PlayerUserControl : Implements INotifyPropertyChanged
         Opt.SetGridSplit(PhotoGrid, Opt.PhotoLeftWidth, 0.85)
         ' ColumnDefinition has no width-changed event, so the width property is watched to save
         ' the splitter position.
-        DependencyPropertyDescriptor.FromProperty(ColumnDefinition.WidthProperty, GetType(ItemsControl)).AddValueChanged(PhotoGrid.ColumnDefinitions(0), AddressOf LeftColumn_WidthChanged)
+        DependencyPropertyDescriptor.FromProperty(ColumnDefinition.WidthProperty, GetType(ColumnDefinition)).AddValueChanged(PhotoGrid.ColumnDefinitions(0), AddressOf LeftColumn_WidthChanged)
         ' An empty Grades setting gives one blank grade entry.
         Dim Grades() As String = Split(Opt.Grades, Comma)
         GradeComboBox.Items.Clear()
@@ -275,25 +275,34 @@ Public Class PlayerUserControl : Implements INotifyPropertyChanged
         Call SetToolbarIconSize()
     End Sub
 
+    ' While a player is being shown the lists are only loaded, so a stored name that is not in a
+    ' list is not written back as removed.
     Private Sub PartnerListBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles PartnerListBox.SelectionChanged
+        If Not CanFireChangeEvents Then Exit Sub
+        PreviousPartnerValue = CurrentPlayer.Partner
         CurrentPlayer.Partner = GetListItemsSelected(PartnerListBox)
-        If CanFireChangeEvents Then RaiseEvent PartnerChanged(Me, CurrentPlayer, PreviousPartnerValue)
+        RaiseEvent PartnerChanged(Me, CurrentPlayer, PreviousPartnerValue)
     End Sub
 
     Private Sub PreferNotListBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles PreferNotListBox.SelectionChanged
+        If Not CanFireChangeEvents Then Exit Sub
         CurrentPlayer.PreferNot = GetListItemsSelected(PreferNotListBox)
     End Sub
 
     Private Sub ReportOnListBox_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles ReportOnListBox.SelectionChanged
+        If Not CanFireChangeEvents Then Exit Sub
         CurrentPlayer.ReportOn = GetListItemsSelected(ReportOnListBox)
     End Sub
     Private Sub ClearPartnerButton_Click(sender As Object, e As RoutedEventArgs) Handles ClearPartnerButton.Click
-        ' The old partner is saved before clearing so the host can see what it was.
-        PreviousPartnerValue = CurrentPlayer.Partner
-        CurrentPlayer.Partner = ""
-        ' When something was selected, this also runs PartnerListBox_SelectionChanged.
+        ' When something was selected, PartnerListBox_SelectionChanged clears the partner and
+        ' raises PartnerChanged with the old one.
         PartnerListBox.SelectedIndex = -1
-        If CanFireChangeEvents Then RaiseEvent PartnerChanged(Me, CurrentPlayer, PreviousPartnerValue)
+        If CurrentPlayer.Partner <> "" Then
+            ' The old partner is saved before clearing so the host can see what it was.
+            PreviousPartnerValue = CurrentPlayer.Partner
+            CurrentPlayer.Partner = ""
+            If CanFireChangeEvents Then RaiseEvent PartnerChanged(Me, CurrentPlayer, PreviousPartnerValue)
+        End If
     End Sub
 
 

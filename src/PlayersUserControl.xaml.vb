@@ -30,7 +30,7 @@ Public Class PlayersUserControl
 
 		' get notified when column widths are changed
 		Dim descriptor As DependencyPropertyDescriptor = DependencyPropertyDescriptor.
-            FromProperty(ColumnDefinition.WidthProperty, GetType(ItemsControl))
+            FromProperty(ColumnDefinition.WidthProperty, GetType(ColumnDefinition))
 		descriptor.AddValueChanged(PlayersGrid.ColumnDefinitions(0), AddressOf LeftColumn_WidthChanged)
 
 		RefreshPlayerList(Nothing)
@@ -102,14 +102,15 @@ Public Class PlayersUserControl
 	Private Sub SyncWithPartner(ThisPlayer As PlayerClass, PreviousPartnerValue As String)
 		Dim PartnerPlayer As PlayerClass
 
-		' An empty partner clears the link on the previous partner; otherwise the named partner is
+		' A changed partner clears the link on the previous partner; a named partner is then
 		' pointed back at this player. Names not found are ignored.
-		If ThisPlayer.Partner = "" Then
+		If ThisPlayer.Partner <> PreviousPartnerValue Then
 			PartnerPlayer = Opt.GetPlayerByPlayname(PreviousPartnerValue)
 			If Not PartnerPlayer Is Nothing Then
 				PartnerPlayer.Partner = ""
 			End If
-		Else
+		End If
+		If ThisPlayer.Partner <> "" Then
 			PartnerPlayer = Opt.GetPlayerByPlayname(ThisPlayer.Partner)
 			If Not PartnerPlayer Is Nothing Then
 				PartnerPlayer.Partner = ThisPlayer.PlayName
