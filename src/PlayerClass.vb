@@ -2,7 +2,7 @@ Imports System.ComponentModel
 
 ''' <summary>
 ''' Serializable player record holding identity, preferences, flags and running statistics. Equals
-''' compares PlayName, CompareTo orders by PlayName, and the hash is PlayerID.
+''' compares PlayName and PlayerID, CompareTo orders by PlayName, and the hash is PlayerID.
 ''' </summary>
 <Serializable()>
 Public Class PlayerClass
@@ -374,8 +374,9 @@ Public Class PlayerClass
                 Dim winrate As Double = CDbl(GamesWon) / CDbl(GamesPlayed)
                 Dim avefor As Double = CDbl(PointsFor) / CDbl(GamesPlayed)
                 Dim aveag As Double = CDbl(PointsAgainst) / CDbl(GamesPlayed)
-                Dim ratio As Double = CDbl(PointsAgainst) / CDbl(PointsFor)
-                ' The points ratio is shown as 1:x, where x = points against / points for.
+                Dim ratio As Double = If(PointsFor = 0, 0, CDbl(PointsAgainst) / CDbl(PointsFor))
+                ' The points ratio is shown as 1:x, where x = points against / points for, or 0
+                ' before any point is scored.
                 Dim t0 As String = String.Format("Rank={0}  Won {1} from {2} ({3:P1})  Utilisation {4:N2}  Points ratio 1:{5:N2}", Rank, GamesWonValue, GamesPlayed, winrate, Utilisation, ratio)
                 Dim ave As Double = CDbl(Tourney) / CDbl(GamesPlayed)
                 Dim t1 As String = String.Format("Tournament points {0} (Average per game {1:N2})", Tourney, ave)
@@ -540,14 +541,15 @@ Public Class PlayerClass
     End Function
 
     ''' <summary>
-    ''' The column order must stay in step with ToCSVHeader. Values are written as they are, without
-    ''' quoting. Ability and date of birth follow the current culture's format.
+    ''' The column order must stay in step with ToCSVHeader. Values are written without quoting, and
+    ''' commas in them become semicolons so each row keeps its columns. Ability and date of birth
+    ''' follow the current culture's format.
     ''' </summary>
     Public Function ToCSV() As String
         Dim TotPlayed As Integer = GamesLostValue + GamesWonValue
-        Return PlayerID.ToString & "," & RankValue.ToString & "," & FirstNameValue & "," & LastNameValue & "," & PlayNameValue & "," & AbilityValue.ToString &
-            "," & ActiveValue.ToString & "," & DateOfBirth.ToString("d") & "," & EmailValue & "," & TotPlayed.ToString & "," & GamesLostValue.ToString & "," & GamesWonValue.ToString &
-            "," & GradeValue & "," & PartnerValue.ToString & "," & Team
+        Return PlayerID.ToString & "," & RankValue.ToString & "," & Replace(FirstNameValue, ",", ";") & "," & Replace(LastNameValue, ",", ";") & "," & Replace(PlayNameValue, ",", ";") & "," & Replace(AbilityValue.ToString, ",", ";") &
+            "," & ActiveValue.ToString & "," & DateOfBirth.ToString("d") & "," & Replace(EmailValue, ",", ";") & "," & TotPlayed.ToString & "," & GamesLostValue.ToString & "," & GamesWonValue.ToString &
+            "," & Replace(GradeValue, ",", ";") & "," & Replace(PartnerValue, ",", ";") & "," & Replace(Team, ",", ";")
 
     End Function
 
@@ -620,7 +622,7 @@ Public Class PlayerClass
 
     ' IEquatable Interface requirement to have equals
     ' and gethashcode functions to search for items in a list
-    ' we want to base the key on playname only
+    ' we want to base the key on playname and PlayerID
     ' https://msdn.microsoft.com/en-us/library/ms131187.aspx
 
 
@@ -644,9 +646,9 @@ Public Class PlayerClass
         If other Is Nothing Then
             Return False
         End If
-        ' Two players with the same PlayName are equal. List Contains, IndexOf and Remove rely on
-        ' this.
-        Return (Me.PlayName.Equals(other.PlayName))
+        ' Two players with the same PlayName and PlayerID are equal, so new players that have no
+        ' PlayName yet stay apart. List Contains, IndexOf and Remove rely on this.
+        Return (Me.PlayName.Equals(other.PlayName) AndAlso Me.PlayerID = other.PlayerID)
     End Function
 
     Public Function SortByNameAscending(ByVal name1 As String, ByVal name2 As String) As Integer

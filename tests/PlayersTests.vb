@@ -34,7 +34,7 @@ Public Class PlayersTests
     End Sub
 
     <Fact>
-    Public Sub PlayersAreTheSameByPlayNameSortByItAndCloneWhole()
+    Public Sub PlayersAreTheSameByPlayNameAndIDSortByPlayNameAndCloneWhole()
         Dim Club As New Club("Cat", "Ann", "Bob")
         Dim Players As New List(Of PlayerClass)(Club.Opt.Players)
         Players.Sort()
@@ -53,6 +53,14 @@ Public Class PlayersTests
         Copy.PlayName = "Bobby"
         Assert.False(Copy.Equals(Club.Player("Bob")))
         Assert.DoesNotContain(Copy, Club.Opt.Players)
+
+        ' New players, as PlayerUserControl.AddNewPlayer makes them, have no PlayName yet and stay apart.
+        Dim First As New PlayerClass(Club.Opt.GetNextPlayerID, "Newbie", "Player")
+        Dim Second As New PlayerClass(Club.Opt.GetNextPlayerID, "Newbie", "Player")
+        Club.Opt.Players.Add(First)
+        Club.Opt.Players.Add(Second)
+        Club.Opt.Players.Remove(Second)
+        Assert.Same(First, Club.Opt.Players.Last())
     End Sub
 
 End Class
