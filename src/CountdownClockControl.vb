@@ -204,7 +204,7 @@ Public Class CountdownClockControl
         ValueGeometry.Freeze()
 
         ' Draw the Value
-        DC.DrawGeometry(FaceRemainingBrush, New Pen(Foreground, 1), ValueGeometry)
+        DC.DrawGeometry(FaceBrush, New Pen(Foreground, 1), ValueGeometry)
 
         ' Draw the Text
         Dim CounterText As New System.Windows.Media.FormattedText(

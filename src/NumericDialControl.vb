@@ -379,7 +379,7 @@ Public Class NumericDialControl : Inherits Control
                                         VisualTreeHelper.GetDpi(Me).PixelsPerDip)
         ' Setting Height can raise SizeChanged, which only triggers another redraw.
         Height = ft.Height + 4
-        SelectBoxRect.X = (ActualWidth - ft.Width) / 2
+        SelectBoxRect.X = (ActualWidth - ft.Width * 1.5) / 2
         SelectBoxRect.Y = 2
         SelectBoxRect.Width = ft.Width * 1.5
         SelectBoxRect.Height = Height - 4
@@ -442,8 +442,10 @@ Public Class NumericDialControl : Inherits Control
         SpeedTimer.Stop()
     End Sub
 
+    Private FlingStartValue As Integer
     Private Sub StartSpeedTimer(ByVal StartSpinSpeed As Double)
         SpinSpeed = StartSpinSpeed
+        FlingStartValue = Value
         SpeedTimer.Start()
     End Sub
 
@@ -466,8 +468,8 @@ Public Class NumericDialControl : Inherits Control
             StopSpeedTimer()
             SnapToNumber()
         Else
-            ' A fling halts when it reaches the home value.
-            If Value = Notch Then
+            ' A fling halts when it reaches the home value, not on the one it started from.
+            If Value = Notch AndAlso Value <> FlingStartValue Then
                 StopSpeedTimer()
                 SnapToNumber()
             Else
@@ -577,7 +579,7 @@ Public Class NumericDialControl : Inherits Control
     End Sub
 
     Private Sub NumericDialControl_MouseDoubleClick(ByVal sender As System.Object, ByVal e As System.Windows.Input.MouseButtonEventArgs) Handles Me.MouseDoubleClick
-        Value = Notch
+        PressKeyMove(Notch - Value)
     End Sub
 
     Private Sub NumericDialControl_MouseWheel(ByVal sender As Object, ByVal e As System.Windows.Input.MouseWheelEventArgs) Handles Me.MouseWheel
@@ -639,13 +641,13 @@ Public Class NumericDialControl : Inherits Control
                 PressKeyMove(-LargeChange)
                 e.Handled = True
             Case Input.Key.Home
-                Value = Minimum
+                PressKeyMove(Minimum - Value)
                 e.Handled = True
             Case Input.Key.Space
-                Value = Notch
+                PressKeyMove(Notch - Value)
                 e.Handled = True
             Case Input.Key.End
-                Value = Maximum
+                PressKeyMove(Maximum - Value)
                 e.Handled = True
         End Select
     End Sub
