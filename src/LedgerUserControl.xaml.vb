@@ -91,14 +91,14 @@ Public Class LedgerUserControl
 			Dim WidthArray() As String = Split(value, Comma)
 			For ColIndex As Integer = 0 To WidthArray.Count - 1
 				If ColIndex < LedgerDataGrid.Columns.Count Then
-					LedgerDataGrid.Columns(ColIndex).Width = CDbl(WidthArray(ColIndex))
+					LedgerDataGrid.Columns(ColIndex).Width = Double.Parse(WidthArray(ColIndex), Globalization.CultureInfo.InvariantCulture)
 				End If
 			Next
 		End If
 	End Sub
 	''' <summary>
 	''' Gives rendered widths in column order, such as "120,85.5,200", or "" when the grid has no
-	''' columns.
+	''' columns. Widths are written with a point in every culture, so the commas only separate them.
 	''' </summary>
 	Private Function GetColumnWidths() As String
 		Dim thisWidth As Double
@@ -109,9 +109,9 @@ Public Class LedgerUserControl
 			thisWidth = LedgerDataGrid.Columns(ColIndex).ActualWidth
 
 			If thisString = "" Then
-				thisString = thisWidth.ToString
+				thisString = thisWidth.ToString(Globalization.CultureInfo.InvariantCulture)
 			Else
-				thisString = thisString & Comma & thisWidth.ToString
+				thisString = thisString & Comma & thisWidth.ToString(Globalization.CultureInfo.InvariantCulture)
 			End If
 		Next
 		Return thisString
