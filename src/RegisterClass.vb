@@ -485,12 +485,13 @@ Public Class SessionClass
     End Function
 
     ''' <summary>
-    ''' Return true if the given date and time falls between the session start and its end (start plus duration)
+    ''' Return true if the given date and time falls between the session start, less the half
+    ''' rounding interval that rounding may have moved it on by, and its end (start plus duration)
     ''' </summary>
     Public Function IsWithinSession(ByVal ThisDate As Date) As Boolean
-        If ThisDate >= SessionDate Then
-            ' Both ends are inclusive. A 120 minute session starting 10:00 matches everything
-            ' from 10:00 to 12:00.
+        If ThisDate >= SessionDate.AddMinutes(-SessionRounding / 2) Then
+            ' Both ends are inclusive. A 120 minute session rounded by 30 minutes to start 10:00
+            ' matches everything from 9:45 to 12:00.
             Dim sessionend As Date = DateAdd(DateInterval.Minute, SessionDuration, SessionDate)
             If ThisDate <= sessionend Then
                 Return True
@@ -550,6 +551,7 @@ Public Class SessionClass
         PlayerNames = ""
         NotifyPropertyChanged("AsString")
         NotifyPropertyChanged("PlayerList")
+        NotifyPropertyChanged("PlayerCount")
         NotifyPropertyChanged("PlayerNames")
         RaiseEvent PlayersChanged(Me)
     End Sub

@@ -25,6 +25,10 @@ Public Class RegisterTests
         Dim First As SessionClass = Club.Register.CurrentSession
         Club.Arrive("Ann")
 
+        ' Reopened before the start that rounding moved it to, the session is still current.
+        First.SessionDate = Now.AddMinutes(First.SessionRounding / 3)
+        Assert.Same(First, Club.Register.GetCurrentSession())
+
         ' Stepped back one rounding interval, the session has started and runs on past now.
         First.StepBack()
         Assert.Same(First, Club.Register.GetCurrentSession())
