@@ -144,9 +144,9 @@ Public Class ReportingClass
 
     Public Sub CreateManagerReport()
         ' Sessions are searched from the newest back for the first one with players, and Nothing
-        ' is returned when none has any.
+        ' is returned when none has any; the report is then for today.
         Dim ThisSession As SessionClass = GetLastUsedSession()
-        CreateManagerReport(ThisSession.SessionDate)
+        CreateManagerReport(If(ThisSession Is Nothing, Today, ThisSession.SessionDate))
     End Sub
 
     Public Sub CreateManagerReport(ByVal ThisDate As Date)

@@ -28,7 +28,7 @@ Public Class TheBenchClass
     Public Event CourtCreated(ByVal sender As TheBenchClass, ByRef Court As CourtClass)
     Public Event CourtClosed(ByVal sender As TheBenchClass, ByRef Court As CourtClass)
 
-    Private CommentaryBuilder As StringBuilder
+    Private CommentaryBuilder As New StringBuilder
     Private CountOnBenchValue As Integer = 0
     Private CountAvailableValue As Integer = 0
     Private CountPlayingValue As Integer = 0
@@ -276,7 +276,7 @@ Public Class TheBenchClass
 
     ''' <summary>
     ''' Abandoning leaves QueuePriority unchanged, so players return to their old place instead of
-    ''' going to the back.
+    ''' going to the back, and the front-of-queue flags are set again.
     ''' </summary>
     Private Sub Court_AbandonGame(ByVal Court As CourtClass)
         For Each ThisPlayer In Court.Players
@@ -284,6 +284,7 @@ Public Class TheBenchClass
                 ThisPlayer.Playing = False
             End If
         Next
+        UpdatePriorityFlags()
         RefreshPlayerList()
         RefreshCounts()
     End Sub

@@ -48,6 +48,15 @@ Public Class BenchTests
         Assert.Equal(5, Club.TheBench.CountOnBench)
         Assert.Equal(1, Club.GamesFinished)
         Assert.All(Court.Players, Sub(P) Assert.Null(P))
+        Assert.Equal("", Club.TheBench.Commentary)
+
+        ' An abandoned game gives the front-of-queue flag back to the player who waited.
+        Dim Again As CourtClass = Club.TheBench.CreateCourt()
+        Again.Player1 = Waiting
+        Again.Player2 = OnCourt(0)
+        Assert.True(Again.GameStart() < 0)
+        Again.GameAbandon()
+        Assert.Equal({Waiting}, Club.TheBench.PlayersRegistered.Where(Function(P) P.Priority))
     End Sub
 
     <Fact>
