@@ -94,13 +94,17 @@ Public Class SendMailClass
     End Function
 
     Public Function SendViaQueue(MailForSend As MailForSendClass) As Integer
-        SendQueue.Add(MailForSend)
+        ' The queue is locked while it changes, since the worker removes from it on its own thread.
+        SyncLock SendQueue
+            SendQueue.Add(MailForSend)
 
-        ' One worker drains the whole queue. Its loop re-reads Count on each pass, so mail added
-        ' while it runs is still sent.
-        If Not Worker.IsBusy Then
-            Worker.RunWorkerAsync()
-        End If
+            ' One worker drains the whole queue. Its loop re-reads Count on each pass, so mail added
+            ' while it runs is still sent, and mail added after its loop ends starts it again once it
+            ' has completed.
+            If Not Worker.IsBusy Then
+                Worker.RunWorkerAsync()
+            End If
+        End SyncLock
 
         ' The count includes the mail just added.
         Return SendQueue.Count
@@ -188,7 +192,9 @@ Public Class SendMailClass
             ' Only the head of the queue is tried, so mail goes out strictly in order.
             If SendWithImages(SendQueue(0)) = "" Then
                 SendLogBuilder.AppendLine(SendQueue(0).Subject + " Sent to " + SendQueue(0).SendTo)
-                SendQueue.RemoveAt(0)
+                SyncLock SendQueue
+                    SendQueue.RemoveAt(0)
+                End SyncLock
                 Retries = 20
             Else
                 Retries -= 1
@@ -197,12 +203,23 @@ Public Class SendMailClass
                     ' removed so the queue can move on.
                     MsgBox(SendQueue(0).Subject + " FAILED " + SendQueue(0).SendTo)
                     SendLogBuilder.AppendLine(SendQueue(0).Subject + " FAILED " + SendQueue(0).SendTo)
-                    SendQueue.RemoveAt(0)
+                    SyncLock SendQueue
+                        SendQueue.RemoveAt(0)
+                    End SyncLock
                     Retries = 20
                 End If
                 System.Threading.Thread.Sleep(10000)    'go for a nap.
             End If
         End While
+    End Sub
+
+    Private Sub Worker_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles Worker.RunWorkerCompleted
+        ' Mail queued after the loop found the queue empty, while the worker still showed busy.
+        SyncLock SendQueue
+            If SendQueue.Count > 0 AndAlso Not Worker.IsBusy Then
+                Worker.RunWorkerAsync()
+            End If
+        End SyncLock
     End Sub
 
 End Class
