@@ -232,6 +232,12 @@ Public Class TourneyClass
         'reset the log
         Opt.Tourney.Log = ""
 
+        'the name gives the new folder, so without one the current database would be written over
+        If String.IsNullOrWhiteSpace(Name) Then
+            AddToLog("Give the tournament a name first")
+            Exit Sub
+        End If
+
         'create a new database with the same players, but zero tournament scores
         CloneDatabase()
 

@@ -36,8 +36,15 @@ Public Class OptionsTests
         Club.Arrive("Ann", "Bob")
         Club.PlaySingles("Ann", "Bob")
         Opt.Tourney.SetOptReference(Opt, OptLib)
-        Opt.Tourney.Name = "Spring/Open"
         Opt.Tourney.Active = True
+
+        ' Without a name there is no folder of its own, and the current database stays as it was.
+        Opt.Tourney.Name = ""
+        Opt.Tourney.CreateNewTournament()
+        Assert.False(File.Exists(OptLib.Filename))
+        Assert.True(Opt.Tourney.Active)
+
+        Opt.Tourney.Name = "Spring/Open"
 
         Opt.Tourney.CreateNewTournament()
 
