@@ -69,6 +69,7 @@ Public Class OptionsLibraryWPFClass
             ' On failure the caller's object is left unchanged, and Save would write it over the
             ' file. The backup keeps the previous contents.
             MyOpt = MyOptions
+            myFileStream.Close()
             Return False
         End Try
         myFileStream.Close()

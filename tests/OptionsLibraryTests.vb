@@ -47,6 +47,8 @@ Public Class OptionsLibraryTests
         Assert.NotEqual("", OptLib.ErrorMessage)
         Assert.Same(Held, Kept)
         Assert.Equal("Kept", Kept.ClubName)
+        ' The broken file is let go, so the next save can write over it.
+        Assert.True(OptLib.Save(), OptLib.ErrorMessage)
     End Sub
 
 End Class
