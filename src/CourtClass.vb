@@ -158,7 +158,7 @@ Public Class CourtClass
             CheckCanStartGame()
             NotifyPropertyChanged("Player2")
             NotifyPropertyChanged("TeamB")
-            NotifyPropertyChanged("CourtPlayers")
+            NotifyPropertyChanged("Players")
             RaiseEvent PlayersChanged(Me)
         End Set
     End Property
@@ -171,7 +171,7 @@ Public Class CourtClass
             CheckCanStartGame()
             NotifyPropertyChanged("Player3")
             NotifyPropertyChanged("TeamB")
-            NotifyPropertyChanged("CourtPlayers")
+            NotifyPropertyChanged("Players")
             RaiseEvent PlayersChanged(Me)
         End Set
     End Property
@@ -220,6 +220,8 @@ Public Class CourtClass
         Return (Name.Equals(other.Name))
     End Function
     Public Shared Operator =(Court1 As CourtClass, Court2 As CourtClass) As Boolean
+        ' A court held in a variable that is Nothing equals only Nothing.
+        If Court1 Is Nothing Then Return Court2 Is Nothing
         Return Court1.Equals(Court2)
     End Operator
     Public Shared Operator <>(Court1 As CourtClass, Court2 As CourtClass) As Boolean
@@ -331,10 +333,14 @@ Public Class CourtClass
     End Function
 
     Public Sub RemovePlayer(ByVal Index As Integer)
-        ' An out-of-range index is ignored.
+        ' An out-of-range index is ignored. As the Player setters do, the start is checked again.
         If Index >= 0 And Index < PlayersArray.Length Then
             PlayersArray(Index) = Nothing
+            CheckCanStartGame()
             NotifyPropertyChanged("Player" & Index)
+            NotifyPropertyChanged(If(Index < 2, "TeamA", "TeamB"))
+            NotifyPropertyChanged("Players")
+            RaiseEvent PlayersChanged(Me)
         End If
     End Sub
 
@@ -359,13 +365,16 @@ Public Class CourtClass
     End Sub
 
     Public Sub SwapPlayers(ByVal FromIndex As Integer, ByVal ToIndex As Integer)
-        ' Writes go straight into the array behind Players and bypass the Player setters. Both
-        ' indexes must be 0-3.
+        ' Writes go straight into the array behind Players and bypass the Player setters, so the
+        ' start is checked and the teams announced here. Both indexes must be 0-3.
         Dim OldPlayer As PlayerClass = Players(FromIndex)
         Players(FromIndex) = Players(ToIndex)
         Players(ToIndex) = OldPlayer
+        CheckCanStartGame()
         NotifyPropertyChanged("Player" & FromIndex)
         NotifyPropertyChanged("Player" & ToIndex)
+        NotifyPropertyChanged("TeamA")
+        NotifyPropertyChanged("TeamB")
     End Sub
 
     Private Function CopyListToObservableCollection(ByRef ThesePlayers As List(Of PlayerClass)) As ObservableCollection(Of PlayerClass)

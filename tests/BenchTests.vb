@@ -103,6 +103,18 @@ Public Class BenchTests
         Assert.Equal(4, Club.TheBench.CountOnBench)
         Assert.True(Other.CloseCourt())
         Assert.DoesNotContain(Other, Club.Opt.Courts)
+
+        ' A team emptied by a swap or by removing its only player cannot start; no court is no court.
+        Dim Singles As CourtClass = Club.TheBench.CreateCourt()
+        Singles.Player1 = Club.Player("Ann")
+        Singles.Player2 = Club.Player("Bob")
+        Singles.SwapPlayers(2, 0)
+        Assert.False(Singles.CanStartGame)
+        Singles.SwapPlayers(0, 2)
+        Singles.RemovePlayer(2)
+        Assert.False(Singles.CanStartGame)
+        Dim NoCourt As CourtClass = Nothing
+        Assert.True(NoCourt <> Singles)
     End Sub
 
     <Fact>
