@@ -673,7 +673,7 @@ Public Class AbilityCanvasClass
         Dim XRef As Double = GraphMargin.Width + ((GraphSize.Width - MessageBlock.DesiredSize.Width) / 2)
         Dim YRef As Double = GraphMargin.Height + ((GraphSize.Height - MessageBlock.DesiredSize.Height) / 2)
 
-        PositionText(MessageBlock, XRef, YRef, HorizontalAlignment.Left, VerticalAlignment.Center)
+        PositionText(MessageBlock, XRef, YRef, HorizontalAlignment.Left, VerticalAlignment.Top)
         TargetCanvas.Children.Add(MessageBlock)
 
     End Sub

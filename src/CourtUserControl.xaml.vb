@@ -170,13 +170,16 @@ Public Class CourtUserControl
     ' ##### Reset foreground color of player comboboxes and singles/doubles buttons
     Private Sub ResetErrorColors()
 
-        ' Reset foreground for pickdoubles/picksingles button
+        ' Reset foreground for pickdoubles/picksingles button, and the refused close of the game
+        ' before with its glow on Finish
         PickSinglesButton.Foreground = Me.ForegroundNormalBrush
         PickDoublesButton.Foreground = Me.ForegroundNormalBrush
+        CloseCourtButton.Foreground = Me.ForegroundNormalBrush
+        FinishButton.Effect = Nothing
 
         ' Reset combobox foreground
         For PlayerID As Integer = 0 To 3
-            ' Error shadows are removed here too; Finish and Close keep theirs.
+            ' Error shadows are removed here too.
             PlayerComboBox(PlayerID).Foreground = Me.ForegroundNormalBrush
 
             ' Remove drop shadow effect
