@@ -44,9 +44,10 @@ Public Class ReportsUserControl
         Dim Password As String
 
         If SetupComplete = False Then
-            SetupComplete = True
             Password = CanIDecrypt.DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII)
             SendMail = New SendMailClass(Opt.SendMailFrom, Password, Opt.SendMailServer)
+            ' Set once the client is built, so a setup that throws is tried again on the next email.
+            SetupComplete = True
         End If
     End Sub
 
