@@ -21,7 +21,7 @@ Public Class BenchUserControl
     ' Add any initialization after the InitializeComponent() call.
     Me.Opt = TheseOptions
     Me.TheBench = ThisBench
-    ' Both handlers must be attached before OpenPreviousCcourts below, so courts it reopens raise
+    ' Both handlers must be attached before OpenPreviousCourts below, so courts it reopens raise
     ' CourtCreated and get a control on the stack.
     AddHandler TheBench.CourtCreated, AddressOf Me.CourtCreated
     AddHandler TheBench.CourtClosed, AddressOf Me.CourtClosed
@@ -32,7 +32,7 @@ Public Class BenchUserControl
     ' Setting Value raises ValueChanged, which calls SetCourtWidth and writes the width back to
     ' Opt.CourtWidth. Opt must already be assigned here for that to happen.
     CourtWidthScrollBar.Value = Opt.CourtWidth
-    Me.TheBench.OpenPreviousCcourts()
+    Me.TheBench.OpenPreviousCourts()
     Me.PickWrapPanel.DataContext = Me.Opt
     Me.PlayersRegisteredDockPanel.DataContext = Me.TheBench
 

@@ -371,17 +371,13 @@ Public Class PlayerClass
             ' Example: 3 won from 8 shows "37.5%", because P1 multiplies by 100. Number formats
             ' follow the current culture.
             If GamesPlayed > 0 Then
-                Dim winrate As Double = CDbl(GamesWon) / CDbl(GamesPlayed)
-                Dim avefor As Double = CDbl(PointsFor) / CDbl(GamesPlayed)
-                Dim aveag As Double = CDbl(PointsAgainst) / CDbl(GamesPlayed)
-                Dim ratio As Double = If(PointsFor = 0, 0, CDbl(PointsAgainst) / CDbl(PointsFor))
+                Dim winrate As Double = GamesWon / GamesPlayed
+                Dim ratio As Double = If(PointsFor = 0, 0, PointsAgainst / PointsFor)
                 ' The points ratio is shown as 1:x, where x = points against / points for, or 0
                 ' before any point is scored.
-                Dim t0 As String = String.Format("Rank={0}  Won {1} from {2} ({3:P1})  Utilisation {4:N2}  Points ratio 1:{5:N2}", Rank, GamesWonValue, GamesPlayed, winrate, Utilisation, ratio)
-                Dim ave As Double = CDbl(Tourney) / CDbl(GamesPlayed)
-                Dim t1 As String = String.Format("Tournament points {0} (Average per game {1:N2})", Tourney, ave)
-                Dim t2 As String = t0 & "  " & vbCrLf & t1
-                Return t2
+                Dim StatsLine As String = String.Format("Rank={0}  Won {1} from {2} ({3:P1})  Utilisation {4:N2}  Points ratio 1:{5:N2}", Rank, GamesWonValue, GamesPlayed, winrate, Utilisation, ratio)
+                Dim TourneyLine As String = String.Format("Tournament points {0} (Average per game {1:N2})", Tourney, Tourney / GamesPlayed)
+                Return StatsLine & "  " & vbCrLf & TourneyLine
             Else
                 Return "Not played yet"
             End If
@@ -398,7 +394,7 @@ Public Class PlayerClass
             If SessionCountValue = 0 Then
                 Return 0.0
             Else
-                Return CDbl(GamesLostValue + GamesWonValue) / CDbl(SessionCount)
+                Return (GamesLostValue + GamesWonValue) / SessionCount
             End If
         End Get
     End Property
@@ -413,7 +409,7 @@ Public Class PlayerClass
             If GamesWon + GamesLost = 0 Then
                 Return 0.0
             Else
-                Return CDbl(GamesWon) / CDbl(GamesWon + GamesLost)
+                Return GamesWon / (GamesWon + GamesLost)
             End If
 
         End Get

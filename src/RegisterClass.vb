@@ -225,7 +225,7 @@ Public Class RegisterClass
         ' The stored sender password is decrypted only at the point of sending.
         Dim Password As String = Jade.DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII)
         Dim SendMail As New SendMailClass(Opt.SendMailFrom, Password, Opt.SendMailServer)
-        Dim r As String = CStr(SendMail.SendViaQueue(Opt.FullReportTo, Reporting.Subject, Reporting.Body, Reporting.LinkedResources))
+        SendMail.SendViaQueue(Opt.FullReportTo, Reporting.Subject, Reporting.Body, Reporting.LinkedResources)
         ' The status text reports only that the message was queued, not that it was delivered.
         Return "Message queued... " + Opt.FullReportTo
     End Function

@@ -303,12 +303,12 @@ Public Class ReportingClass
             PlayerName = Player.FirstName + " " + Player.LastName
             If Opt.Tourney.Active Then
                 If Opt.Tourney.RoundPoints Then
-                    Points = CStr(Player.Tourney.ToString("N0"))
+                    Points = Player.Tourney.ToString("N0")
                 Else
-                    Points = CStr(Player.Tourney.ToString("N2"))
+                    Points = Player.Tourney.ToString("N2")
                 End If
             Else
-                Points = CStr(Player.Ability.ToString("N2"))
+                Points = Player.Ability.ToString("N2")
             End If
             If Player.GamesPlayed = 0 Then
                 UnGraded += 1
@@ -596,7 +596,7 @@ Public Class ReportingClass
         Else
             ' For example, 3 won from 4 played gives 0.75, shown as "75.0%" in the current
             ' culture's format.
-            Dim WinRate As Double = CDbl(Player.GamesWon) / CDbl(GamesPlayed)
+            Dim WinRate As Double = Player.GamesWon / GamesPlayed
             Response = Response + "Won " + CStr(Player.GamesWon) + " from " + CStr(GamesPlayed) + Separator
             Response = Response + "Win rate " + WinRate.ToString("P1") + Separator
         End If

@@ -165,7 +165,7 @@ Public Class TheBenchClass
     Public Sub JoinBench(ByRef Player As PlayerClass)
         ' A player with a nonzero priority keeps their place, and their flags are left unchanged.
         If Player.QueuePriority = 0 Then        'Zero priority means player should be in last place on the bench.
-            Player.QueuePriority = CInt(GetArrivalPriority())
+            Player.QueuePriority = GetArrivalPriority()
             Player.Available = True
             Player.Playing = False
             Player.Tagged = False
@@ -201,7 +201,7 @@ Public Class TheBenchClass
         End If
     End Sub
 
-    Public Sub OpenPreviousCcourts()
+    Public Sub OpenPreviousCourts()
         For Each ThisCourt In Opt.Courts
             ThisCourt.ResetCourt()
             LinkToCourt(ThisCourt)
@@ -359,9 +359,9 @@ Public Class TheBenchClass
 
     ''' <summary>
     ''' Example with the front of the bench at 3 and QueuePriority at 7: Highest gives 3, FirstGame
-    ''' 4, LastGame 7, and any other setting 8. The caller converts the result with CInt.
+    ''' 4, LastGame 7, and any other setting 8.
     ''' </summary>
-    Private Function GetArrivalPriority() As Object
+    Private Function GetArrivalPriority() As Integer
         Select Case Opt.ArrivalPriority
             Case OptionsClass.ArrivalPriorityEnum.Highest
                 Return GetHighestPriorityOnBench()
