@@ -287,7 +287,7 @@ Public Class CourtClass
         Dim NewComment As String = ""
         GetOtherPlayers()
         RaiseEvent NeedDoubles(Me, NewPlayersList, NewComment)
-        If NewPlayersList.Count = 4 Then
+        If NewPlayersList.Count = In_Doubles Then
             ' Each setter reruns the start check. Comment is assigned after all four, so it
             ' replaces any duplicate message the check wrote.
             Player0 = NewPlayersList(0)
@@ -308,7 +308,7 @@ Public Class CourtClass
         Dim NewComment As String = ""
         GetOtherPlayers()
         RaiseEvent NeedSingles(Me, NewPlayersList, NewComment)
-        If NewPlayersList.Count = 2 Then
+        If NewPlayersList.Count = In_Singles Then
             ' Singles uses slots 1 and 2, one player on each team, so both teams are non-empty.
             Player0 = Nothing
             Player1 = NewPlayersList(0)

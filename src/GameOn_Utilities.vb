@@ -29,7 +29,7 @@ Public Class PickMeClass
     Public Function PickDoubles(ByRef PlayerList As List(Of PlayerClass)) As List(Of PlayerClass)
         FromList = PlayerList
         CommentaryBuilder = New Text.StringBuilder
-        NumberRequired = 4
+        NumberRequired = In_Doubles
         If PlayerList.Count < NumberRequired Then
             CommentaryBuilder.AppendLine("PickDoubles:  Error, too few players, only " & PlayerList.Count & " available")
             PickDoubles = New List(Of PlayerClass)
@@ -44,7 +44,7 @@ Public Class PickMeClass
     Public Function PickSingles(ByRef PlayerList As List(Of PlayerClass)) As List(Of PlayerClass)
         FromList = PlayerList
         CommentaryBuilder = New Text.StringBuilder
-        NumberRequired = 2
+        NumberRequired = In_Singles
         If PlayerList.Count < NumberRequired Then
             CommentaryBuilder.AppendLine("PickDoubles:  Error, too few players, only " & PlayerList.Count & " available")
             PickSingles = New List(Of PlayerClass)
@@ -226,7 +226,7 @@ Public Class PickMeClass
         Dim PartnerIndex As Integer
 
         ' Partners are only kept together in doubles.
-        If NumberRequired = 2 Then
+        If NumberRequired = In_Singles Then
             Return Not_Found
         End If
 
@@ -611,8 +611,7 @@ Public Class GameBlockClass
     Public Sub Reset()
         GameCountValue = 0
         For i As Integer = 0 To 23
-            Dim s As New StatsClass
-            Hours(i) = s
+            Hours(i) = New StatsClass
         Next
 
     End Sub

@@ -108,7 +108,7 @@ Public Class SortingHatClass
     Dim Team2 As String
     ' Four players means doubles. Otherwise only the first two are used, so at least two are
     ' required.
-    If Players.Count = 4 Then
+    If Players.Count = In_Doubles Then
       Team1 = Players(0).PlayName & Comma & Players(1).PlayName
       Team2 = Players(2).PlayName & Comma & Players(3).PlayName
     Else
@@ -140,7 +140,7 @@ Public Class SortingHatClass
     If Not Me.Opt.PickByPreferNot Then
       Return False
     End If
-    If Players.Count <> 4 Then
+    If Players.Count <> In_Doubles Then
       Return False
     End If
 
@@ -201,7 +201,7 @@ Public Class SortingHatClass
     Dim GapValue As Double
     Dim AbilityTeam1 As Double
     Dim AbilityTeam2 As Double
-    If PlayerList.Count = 4 Then
+    If PlayerList.Count = In_Doubles Then
       ' For example, abilities 3+5 against 4+8 give averages 4 and 6, a gap of 2. A gap equal to
       ' AbilityGapMax passes.
       AbilityTeam1 = (PlayerList(0).Ability + PlayerList(1).Ability) / 2
@@ -230,7 +230,7 @@ Public Class SortingHatClass
     If Not Me.Opt.PickByPlayedBefore Then
       Return False
     End If
-    If PlayerList.Count <> 2 Then
+    If PlayerList.Count <> In_Singles Then
       Return False
     End If
 
@@ -270,7 +270,7 @@ Public Class SortingHatClass
     If Not Me.Opt.PickByPlayedBefore Then
       Return False
     End If
-    If PlayerList.Count <> 4 Then
+    If PlayerList.Count <> In_Doubles Then
       Return False
     End If
 
