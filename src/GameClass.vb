@@ -48,7 +48,7 @@ Public Class GameClass
         Else
             ThisString = "[" & ScoreB & ":" & ScoreA & "]   " & "(" & TeamB & ")" & "  beat  " & "(" & TeamA & ")"
         End If
-        Return GameDate.ToString("d") & Chr(32) & Chr(32) & Chr(32) & ThisString & " " & "on" & " " & CourtName
+        Return GameDate.ToString("d") & "   " & ThisString & " on " & CourtName
     End Function
 
     Public Function IsPlayedOn(ThisDate As Date) As Boolean

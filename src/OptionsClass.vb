@@ -520,7 +520,6 @@ Imports System.Windows.Controls
     ''' Returns the first session on the same calendar day, or Nothing when there is none.
     ''' </summary>
     Public Function GetSessionForDate(ByVal ThisDate As Date) As SessionClass
-        Dim sGames As New List(Of GameClass)
         For Each Session As SessionClass In Sessions
             If Session.SessionDate.Date = ThisDate.Date Then
                 Return Session

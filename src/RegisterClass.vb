@@ -434,8 +434,7 @@ Public Class SessionClass
     End Function
 
     Public Function ToHTML() As String
-        Dim HTML As New System.Text.StringBuilder
-        HTML = New System.Text.StringBuilder("<h2>Attendance Report</h2>")
+        Dim HTML As New System.Text.StringBuilder("<h2>Attendance Report</h2>")
         HTML.AppendLine("")
         HTML.AppendLine("Session " & Me.SessionDate.ToString("d") & " " & Me.SessionName & " (" & Me.PlayerList.Count & " attendees)")
 
@@ -577,11 +576,11 @@ Public Class SessionClass
     Private Function GetDefaultSessionName() As String
 
         'Create a default name based on the round time
-        Dim dt = SessionDateValue.Hour
+        Dim SessionHour = SessionDateValue.Hour
         ' Only whole hours 0 and 12 get special names. Every other time uses the culture's
         ' short time pattern "t".
         If SessionDateValue.Minute = 0 Then
-            Select Case dt
+            Select Case SessionHour
                 Case 0
                     Return "Midnight Session"
                 Case 12
@@ -626,7 +625,6 @@ Public Class FileDialogClass
         Dim FileOpenDialog As New Microsoft.Win32.OpenFileDialog
 
         FileOpenDialog.FileName = System.IO.Path.GetFileName(Filename)
-        Dim ext = System.IO.Path.GetExtension(Filename).Replace(".", "")
 
         If Filename <> "" Then
             FileOpenDialog.InitialDirectory = System.IO.Path.GetDirectoryName(Filename)

@@ -12,9 +12,9 @@ Public Class SingleInstanceClass
     Public Sub CheckProcess(ByVal ShowMessage As Boolean)
         Dim ThisProc = Process.GetCurrentProcess()
         Dim ThisName = ThisProc.ProcessName
-        Dim mpro() = Process.GetProcessesByName(ThisName)
+        Dim SameNameProcesses() = Process.GetProcessesByName(ThisName)
         ' The list includes this process, so more than one means another copy is running.
-        If mpro.Length > 1 Then
+        If SameNameProcesses.Length > 1 Then
             If ShowMessage Then
                 MessageBox.Show("Another instance of " + ThisName + " is already running!" +
                      vbCrLf + "This one will now exit.", "Single Process Check")
