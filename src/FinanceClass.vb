@@ -520,8 +520,7 @@ Public Class FinanceClass
         ' When today is on or before PeriodStart, no rate can be derived, so only the fixed items
         ' are counted.
         If elapsed_days > 0 Then
-            Dim Prediction As Double = Fixed + VariableSum * PeriodLength / elapsed_days
-            Return Prediction
+            Return Fixed + VariableSum * PeriodLength / elapsed_days
         Else
             Return Fixed
         End If
@@ -543,8 +542,8 @@ Public Class FinanceClass
         Dim elapsed_days As Double = DateDiff(DateInterval.Day, PeriodStartValue, Today)
         If elapsed_days > 0 Then
             Dim Ratio As Double = If(CurrentRate = 0, 1, (CurrentRate + Delta) / CurrentRate)
-            Dim PredictTotal As Double = VariableSum / elapsed_days * Ratio * (PeriodLength - elapsed_days)
-            Return Fixed + VariableSum + PredictTotal
+            Dim RemainingTotal As Double = VariableSum / elapsed_days * Ratio * (PeriodLength - elapsed_days)
+            Return Fixed + VariableSum + RemainingTotal
         Else
             Return Fixed
         End If

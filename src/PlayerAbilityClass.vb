@@ -131,9 +131,8 @@ Public Class PlayerAbilityClass
     ''' <summary>
     ''' Date in the current culture's short format, followed by the ability.
     ''' </summary>
-    Public Overrides Function toString() As String
-        Dim sb As String = DateStamp.ToShortDateString & " " & Ability.ToString
-        Return sb
+    Public Overrides Function ToString() As String
+        Return DateStamp.ToShortDateString & " " & Ability.ToString
     End Function
 
     ''' <summary>

@@ -397,10 +397,10 @@ Public Class TourneyClass
     Private Sub CreateFolderAndFiles()
         'get current folder and database name
         Dim CurrentFolder As String = System.IO.Path.GetDirectoryName(OptLib.Filename)
-        Dim definitions = System.IO.Path.GetInvalidFileNameChars()
+        Dim InvalidChars = System.IO.Path.GetInvalidFileNameChars()
         ' Every invalid file-name character becomes "_", so "Spring/Open" gives the folder
         ' "Spring_Open".
-        Dim TidyName As String = String.Join("_", Me.Name.Split(definitions))
+        Dim TidyName As String = String.Join("_", Me.Name.Split(InvalidChars))
         Dim NewFolder As String = System.IO.Path.Combine(CurrentFolder, TidyName)
 
         'check whether new folder exists, if not create it
@@ -414,29 +414,29 @@ Public Class TourneyClass
 
         'save clone database to new folder
         Dim DatabaseFile As String = System.IO.Path.GetFileName(OptLib.Filename)
-        Dim DatabaseFolder As String = System.IO.Path.Combine(NewFolder, DatabaseFile)
-        OptLib.SaveAs(Tour, DatabaseFolder)
-        Me.AddToLog("Created database: " + DatabaseFolder)
+        Dim DatabaseCopy As String = System.IO.Path.Combine(NewFolder, DatabaseFile)
+        OptLib.SaveAs(Tour, DatabaseCopy)
+        Me.AddToLog("Created database: " + DatabaseCopy)
 
         'copy exe file to new folder
         Dim ExeFile As String = System.IO.Path.GetFileName(OptLib.ExeFilename)
-        Dim ExeFolder As String = System.IO.Path.Combine(NewFolder, ExeFile)
+        Dim ExeCopy As String = System.IO.Path.Combine(NewFolder, ExeFile)
         ' Overwrite is True, so a copy already in the folder is replaced. A missing source file
         ' throws, and the folder is left partly filled.
-        System.IO.File.Copy(OptLib.ExeFilename, ExeFolder, True)
-        Me.AddToLog("Created exe: " + ExeFolder)
+        System.IO.File.Copy(OptLib.ExeFilename, ExeCopy, True)
+        Me.AddToLog("Created exe: " + ExeCopy)
 
         'copy help file to new folder
         Dim HelpFile As String = System.IO.Path.GetFileName(OptLib.HelpFilename)
-        Dim HelpFolder As String = System.IO.Path.Combine(NewFolder, HelpFile)
-        System.IO.File.Copy(OptLib.HelpFilename, HelpFolder, True)
-        Me.AddToLog("Created help: " + HelpFolder)
+        Dim HelpCopy As String = System.IO.Path.Combine(NewFolder, HelpFile)
+        System.IO.File.Copy(OptLib.HelpFilename, HelpCopy, True)
+        Me.AddToLog("Created help: " + HelpCopy)
 
         'copy the icon library the exe loads to new folder
         Dim IconsFile As String = "MahApps.Metro.IconPacks.Material.dll"
-        Dim IconsFolder As String = System.IO.Path.Combine(NewFolder, IconsFile)
-        System.IO.File.Copy(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(OptLib.ExeFilename), IconsFile), IconsFolder, True)
-        Me.AddToLog("Created icons: " + IconsFolder)
+        Dim IconsCopy As String = System.IO.Path.Combine(NewFolder, IconsFile)
+        System.IO.File.Copy(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(OptLib.ExeFilename), IconsFile), IconsCopy, True)
+        Me.AddToLog("Created icons: " + IconsCopy)
 
     End Sub
 End Class
