@@ -278,7 +278,7 @@ Public Class ReportingClass
         ' Players who have not played go into a second table with their own numbering, so the main
         ' ranks count only players with games. For example, ranking A(0 games), B(5), C(3) gives
         ' B=1, C=2 and A=1 in the second table.
-        Dim GradedBuilder As StringBuilder = New StringBuilder(GetHeader3("Not played yet"))
+        Dim UngradedBuilder As StringBuilder = New StringBuilder(GetHeader3("Not played yet"))
         Dim Rank As Integer = 0
         Dim UnGraded As Integer = 0
         Dim SingleRank As String
@@ -297,8 +297,8 @@ Public Class ReportingClass
         Layout = "<tr> <th style='width:10%'>Rank</th> <th style='width:20%'>Points</th> <th>Played</th> <th>Grade</th> <th style='text-align:left;padding:0 15px'>Player</th> </tr>"
         ReportBuilder.AppendLine("<table style='text-align:right'>")
         ReportBuilder.AppendLine(Layout)
-        GradedBuilder.AppendLine("<table style='text-align:right'>")
-        GradedBuilder.AppendLine(Layout)
+        UngradedBuilder.AppendLine("<table style='text-align:right'>")
+        UngradedBuilder.AppendLine(Layout)
         For Each Player As PlayerClass In ThisRanking
             PlayerName = Player.FirstName + " " + Player.LastName
             If Opt.Tourney.Active Then
@@ -314,7 +314,7 @@ Public Class ReportingClass
                 UnGraded += 1
                 SingleRank = String.Format("  <tr> <td>{0}</td> <td>{1}</td> <td>{2}</td> <td>{3}</td> <td style='text-align:left'>{4}</td> </tr>",
                     UnGraded, Points, Player.GamesPlayed, Player.Grade, PlayerName)
-                GradedBuilder.AppendLine(SingleRank)
+                UngradedBuilder.AppendLine(SingleRank)
             Else
                 Rank += 1
                 SingleRank = String.Format("  <tr> <td>{0}</td> <td>{1}</td> <td>{2}</td> <td>{3}</td> <td style='text-align:left;padding:0 15px'>{4}</td> </tr>",
@@ -327,8 +327,8 @@ Public Class ReportingClass
         ' games.
         If UnGraded > 0 Then
             ReportBuilder.AppendLine()
-            GradedBuilder.AppendLine("</table>")
-            ReportBuilder.Append(GradedBuilder.ToString)
+            UngradedBuilder.AppendLine("</table>")
+            ReportBuilder.Append(UngradedBuilder.ToString)
         End If
         BodyBuilder.Append(ReportBuilder.ToString)
         ' The same HTML is both appended to the body and returned.
@@ -365,7 +365,7 @@ Public Class ReportingClass
     End Sub
 
     Public Sub AddTeamsSection()
-        Dim TeamNames As List(Of String) = GetsTeamsList()
+        Dim TeamNames As List(Of String) = GetTeamsList()
         BodyBuilder.AppendLine(GetSectionHeader("Team Section (" + CStr(TeamNames.Count) + " teams)"))
         BodyBuilder.AppendLine()
         For Each TeamName As String In TeamNames
@@ -377,7 +377,7 @@ Public Class ReportingClass
     ''' Generates a photo head shot for each player rather than a text list in the report area.
     ''' </summary>
     Public Sub AddTeamPhotosSection()
-        Dim TeamNames As List(Of String) = GetsTeamsList()
+        Dim TeamNames As List(Of String) = GetTeamsList()
         BodyBuilder.AppendLine(GetSectionHeader("Team Section (" + CStr(TeamNames.Count) + " teams)"))
         BodyBuilder.AppendLine()
         For Each TeamName As String In TeamNames
@@ -394,8 +394,8 @@ Public Class ReportingClass
         If TeamSize = 0 Then
             ThisStats.AppendLine("<p>No players in the team!</p>")
         Else
-            For Each TheseStats As PlayerClass In ThesePlayers
-                AverageAbility += TheseStats.Ability
+            For Each TeamPlayer As PlayerClass In ThesePlayers
+                AverageAbility += TeamPlayer.Ability
             Next
             ' For example, abilities 10, 12 and 17 give 39 / 3 = 13.0.
             AverageAbility = AverageAbility / TeamSize
@@ -404,20 +404,20 @@ Public Class ReportingClass
             ThisStats.AppendLine("<tr>")
             ' Photos and names come from the same list in the same order, so each name cell sits
             ' under its photo.
-            For Each TheseStats As PlayerClass In ThesePlayers
-                ThisStats.AppendLine("<td><img src='data:image/png;base64," + TheseStats.Photo + "'></td>")
+            For Each TeamPlayer As PlayerClass In ThesePlayers
+                ThisStats.AppendLine("<td><img src='data:image/png;base64," + TeamPlayer.Photo + "'></td>")
             Next
             ThisStats.AppendLine("</tr>")
             Dim IsCaptain As String
             ThisStats.AppendLine("<tr>")
-            For Each TheseStats As PlayerClass In ThesePlayers
-                If TheseStats.Captain Then
+            For Each TeamPlayer As PlayerClass In ThesePlayers
+                If TeamPlayer.Captain Then
                     IsCaptain = " (C)"
                 Else
                     IsCaptain = ""
                 End If
-                ThisStats.AppendLine("<td><p><b>" + TheseStats.FirstName + " " + TheseStats.LastName + IsCaptain + "</b><br>")
-                ThisStats.AppendLine(GetPlayerStats(TheseStats, "<br>") + "</p></td>")
+                ThisStats.AppendLine("<td><p><b>" + TeamPlayer.FirstName + " " + TeamPlayer.LastName + IsCaptain + "</b><br>")
+                ThisStats.AppendLine(GetPlayerStats(TeamPlayer, "<br>") + "</p></td>")
             Next
             ThisStats.AppendLine("</tr>")
             ThisStats.AppendLine("</table>")
@@ -435,15 +435,15 @@ Public Class ReportingClass
             ThisStats.AppendLine("<p>No players in the team!</p>")
         Else
             ThisStats.AppendLine("")
-            For Each TheseStats As PlayerClass In ThesePlayers
-                AverageAbility += TheseStats.Ability
-                If TheseStats.Captain Then
+            For Each TeamPlayer As PlayerClass In ThesePlayers
+                AverageAbility += TeamPlayer.Ability
+                If TeamPlayer.Captain Then
                     IsCaptain = " (Captain)"
                 Else
                     IsCaptain = ""
                 End If
-                ThisStats.AppendLine("<li>" + TheseStats.FirstName + " " + TheseStats.LastName + IsCaptain +
-                                     ":  " + GetPlayerStats(TheseStats, ". ") + "</li>")
+                ThisStats.AppendLine("<li>" + TeamPlayer.FirstName + " " + TeamPlayer.LastName + IsCaptain +
+                                     ":  " + GetPlayerStats(TeamPlayer, ". ") + "</li>")
             Next
             AverageAbility = AverageAbility / TeamSize
             ThisStats.AppendLine("<p><b>" + CStr(TeamSize) + " players in the team with an average ability of " + AverageAbility.ToString("N1") + "</b></p>")
@@ -514,19 +514,19 @@ Public Class ReportingClass
     ''' Returns the distinct, sorted team names of active players; players with no team are left
     ''' out.
     ''' </summary>
-    Private Function GetsTeamsList() As List(Of String)
+    Private Function GetTeamsList() As List(Of String)
         Dim Response As List(Of String) = New List(Of String)
-        For Each TheseStats As PlayerClass In Opt.Players
-            If TheseStats.Active Then
-                If TheseStats.Team <> "" Then
-                    If Not Response.Contains(TheseStats.Team) Then
-                        Response.Add(TheseStats.Team)
+        For Each TeamPlayer As PlayerClass In Opt.Players
+            If TeamPlayer.Active Then
+                If TeamPlayer.Team <> "" Then
+                    If Not Response.Contains(TeamPlayer.Team) Then
+                        Response.Add(TeamPlayer.Team)
                     End If
                 End If
             End If
-        Next TheseStats
+        Next TeamPlayer
         Response.Sort()
-        GetsTeamsList = Response
+        GetTeamsList = Response
     End Function
 
     Private Function GetAbilityGraph(ByVal Player As PlayerClass) As MemoryStream

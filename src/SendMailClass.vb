@@ -145,18 +145,18 @@ Public Class SendMailClass
             e_mail.IsBodyHtml = True
 
             ' Body is inserted as-is, so it must already be valid HTML.
-            Dim Bod As String = "<html><head></head><body>" + vbCrLf + MailForSend.Body + vbCrLf +
+            Dim HtmlBody As String = "<html><head></head><body>" + vbCrLf + MailForSend.Body + vbCrLf +
                  "</body></html>" + vbCrLf
 
-            Dim SView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(Bod, Nothing, "text/html")
+            Dim HtmlView = System.Net.Mail.AlternateView.CreateAlternateViewFromString(HtmlBody, Nothing, "text/html")
 
             ' LinkedImages must not be Nothing: a Nothing list throws here and the send is
             ' reported as failed.
             For Each item As LinkedResource In MailForSend.LinkedImages
-                SView.LinkedResources.Add(item)
+                HtmlView.LinkedResources.Add(item)
             Next
 
-            e_mail.AlternateViews.Add(SView)
+            e_mail.AlternateViews.Add(HtmlView)
 
             Smtp_Server.Send(e_mail)
 
