@@ -178,12 +178,12 @@ Public Class CourtUserControl
         FinishButton.Effect = Nothing
 
         ' Reset combobox foreground
-        For PlayerID As Integer = 0 To 3
+        For Slot As Integer = 0 To 3
             ' Error shadows are removed here too.
-            PlayerComboBox(PlayerID).Foreground = Me.ForegroundNormalBrush
+            PlayerComboBox(Slot).Foreground = Me.ForegroundNormalBrush
 
             ' Remove drop shadow effect
-            PlayerComboBox(PlayerID).Effect = Nothing
+            PlayerComboBox(Slot).Effect = Nothing
         Next
 
     End Sub

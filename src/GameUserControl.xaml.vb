@@ -116,12 +116,12 @@ End Class
         ' if we need to add to the dates in the DatesListBox.
         ' NOTE: This is not called for modified games.
 
-        Dim Today As DateTime = DateTime.Now.Date
+        Dim TodayDate As DateTime = DateTime.Now.Date
 
         ' Today is appended at the end, so RefreshDatesList selects it. The earlier date selection
         ' is replaced.
-        If GameDates.Contains(Today) = False Then
-            GameDates.Add(Today)
+        If GameDates.Contains(TodayDate) = False Then
+            GameDates.Add(TodayDate)
         End If
 
         ' Refresh the dates list.
@@ -384,10 +384,10 @@ End Class
         If IsCreated = True Then Exit Sub
 
         ' Create an instance of the Jade class.
-        Dim URL As New JadeClass
+        Dim Jade As New JadeClass
 
         ' Decrypt the PW needed for this MailFrom account.
-        Dim MailFromPW As String = URL.DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII)
+        Dim MailFromPW As String = Jade.DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII)
 
         ' Create the Stylish Email object to email the reports.
         SendMail = New SendMailClass(Opt.SendMailFrom, MailFromPW, Opt.SendMailServer)
@@ -417,7 +417,7 @@ End Class
                 ' Send this player's report.
                 SendCount += 1
 
-                Dim Result As String = SendMail.SendViaQueue(ThisPlayer.Email, Reporting.Subject, Reporting.Body, Reporting.LinkedResources)
+                SendMail.SendViaQueue(ThisPlayer.Email, Reporting.Subject, Reporting.Body, Reporting.LinkedResources)
 
             End If
         Next
@@ -455,16 +455,16 @@ End Class
     Private Function GetDatesPlayed() As String
 
         ' Gives "Games played on d1, d2" in selection order. With no dates selected, it gives "".
-        Dim Replay As String = ""
+        Dim DatesPlayed As String = ""
         For Each ThisDate As Date In DatesListBox.SelectedItems
-            If Replay = "" Then
-                Replay &= "Games played on " & ThisDate.ToShortDateString
+            If DatesPlayed = "" Then
+                DatesPlayed &= "Games played on " & ThisDate.ToShortDateString
             Else
-                Replay &= ", " & ThisDate.ToShortDateString
+                DatesPlayed &= ", " & ThisDate.ToShortDateString
             End If
         Next
 
-        Return Replay
+        Return DatesPlayed
 
     End Function
 

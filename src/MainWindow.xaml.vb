@@ -168,9 +168,9 @@ Class MainWindow
         Next
 
         'now work through the list of games
-        Dim A As New PlayerAbilityClass
-        Dim W As List(Of PlayerClass)
-        Dim L As List(Of PlayerClass)
+        Dim PlayerAbility As New PlayerAbilityClass
+        Dim TeamA As List(Of PlayerClass)
+        Dim TeamB As List(Of PlayerClass)
 
         ' Clear the old ability records so replaying the games does not add them twice.
         Opt.PlayerAbility.Clear()
@@ -178,14 +178,14 @@ Class MainWindow
         ' Updates build on earlier results, so the outcome depends on the order of Opt.Games.
         For Each G As GameClass In Opt.Games
             'convert the IDs in the Game Class to PlayerClass references
-            W = GetTeamPlayers(G.TeamAPlayerID)
-            L = GetTeamPlayers(G.TeamBPlayerID)
+            TeamA = GetTeamPlayers(G.TeamAPlayerID)
+            TeamB = GetTeamPlayers(G.TeamBPlayerID)
 
             'update the player ability records
-            A.UpdateTeamAbility(W, L, G.ScoreA, G.ScoreB, G.SessionID)
+            PlayerAbility.UpdateTeamAbility(TeamA, TeamB, G.ScoreA, G.ScoreB, G.SessionID)
 
             'update the player abilities
-            A.UpdateAbilityRecords(Opt, W, L, G.GameDate)
+            PlayerAbility.UpdateAbilityRecords(Opt, TeamA, TeamB, G.GameDate)
         Next
 
     End Sub
@@ -197,18 +197,18 @@ Class MainWindow
         'for every game details set the SessionID
         'for every session set the PlayerClass.SessionCount also
         Dim LastSessionDate As Date
-        Dim Today As Date
+        Dim GameDay As Date
         Dim ThisSession As SessionClass
         Dim ID As Integer
 
-        For Each GC As GameClass In Opt.Games
+        For Each Game As GameClass In Opt.Games
             'check that the session has been allocated
-            Today = GC.GameDate.Date
+            GameDay = Game.GameDate.Date
             ' LastSessionDate starts as Date.MinValue, so the first game always looks up its
             ' session. The loop expects games on the same date to be next to each other.
-            If Today <> LastSessionDate Then
-                LastSessionDate = Today
-                ThisSession = Opt.GetSessionForDate(Today)
+            If GameDay <> LastSessionDate Then
+                LastSessionDate = GameDay
+                ThisSession = Opt.GetSessionForDate(GameDay)
 
                 'there isn't a session, so assign one now
                 If ThisSession Is Nothing Then
@@ -228,8 +228,8 @@ Class MainWindow
             End If
 
             'add the session ID to the game
-            GC.SessionID = ID
-            ResetGameSession(GC)
+            Game.SessionID = ID
+            ResetGameSession(Game)
         Next
 
     End Sub

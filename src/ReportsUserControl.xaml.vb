@@ -40,11 +40,11 @@ Public Class ReportsUserControl
         ' The mail client is built once, on the first email, so later changes to the mail options
         ' are not seen.
         Static SetupComplete As Boolean = False
-        Dim CanIDecrypt As New JadeClass
+        Dim Jade As New JadeClass
         Dim Password As String
 
         If SetupComplete = False Then
-            Password = CanIDecrypt.DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII)
+            Password = Jade.DecryptString(Opt.SendMailFromPassword, JadeClass.String_Method.ASCII)
             SendMail = New SendMailClass(Opt.SendMailFrom, Password, Opt.SendMailServer)
             ' Set once the client is built, so a setup that throws is tried again on the next email.
             SetupComplete = True
@@ -69,11 +69,10 @@ Public Class ReportsUserControl
 
     Private Sub EmailReport()
         Dim ToAddress As String = EmailTextBox.Text
-        Dim ReturnText As String
 
         ' SendMail stays Nothing until SetupMail runs, so this call must come first.
         SetupMail()
-        ReturnText = SendMail.SendViaQueue(ToAddress, Reporting.Subject, Reporting.Body, Reporting.LinkedResources)
+        SendMail.SendViaQueue(ToAddress, Reporting.Subject, Reporting.Body, Reporting.LinkedResources)
     End Sub
 
     Private Sub CopyText()
