@@ -77,8 +77,7 @@ Public Class ImageHelperClass
 
     Public Function ResizeCrop(ByRef MyImage As BitmapSource) As BitmapSource
         ' Example: a 300x300 scaled image is cropped to 200x300 starting at left 50, top 0.
-        Dim MyTemp As BitmapSource = ResizeKeepAspect(MyImage)
-        Return Crop(MyTemp)
+        Return Crop(ResizeKeepAspect(MyImage))
     End Function
 
     Public Function Crop(ByRef MyImage As BitmapSource) As BitmapSource

@@ -13,7 +13,7 @@ Public Class PlayersUserControl
 	WithEvents PlayerControl As PlayerUserControl
 	WithEvents SelPlayer As PlayerClass
 	Public Event PlayerListChanged(ByRef sender As Object)
-	Private ab As Double
+	Private IconSize As Double
 
 	Sub New(ByRef TheseOptions As OptionsClass)
 
@@ -120,14 +120,14 @@ Public Class PlayersUserControl
 	End Sub
 
 	Private Sub SetToolbarIconSize()
-		Dim tb As Double
-		tb = Opt.GetToolBarIconSize(Me.FontSize)
+		Dim NewSize As Double
+		NewSize = Opt.GetToolBarIconSize(Me.FontSize)
 		' LayoutUpdated calls this on every layout pass; writing the WrapPanel sizes only when
 		' they differ avoids starting another pass each time.
-		If ab <> tb Then
-			ab = tb
-			PlayersWrapPanel.ItemHeight = ab
-			PlayersWrapPanel.ItemWidth = ab
+		If IconSize <> NewSize Then
+			IconSize = NewSize
+			PlayersWrapPanel.ItemHeight = IconSize
+			PlayersWrapPanel.ItemWidth = IconSize
 		End If
 	End Sub
 
