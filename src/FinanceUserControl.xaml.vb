@@ -197,8 +197,8 @@ Public Class FinanceUserControl
         Dim Filename As String = IO.Path.Combine(My.Application.Info.DirectoryPath, GetFinancialYear() & " FinancialData.xml")
         If Not FileDialog.SaveFileDialog(Filename) Then Exit Sub
         CreateEoFY(True)
-        Dim OLFC As New OptionsLibraryWPFClass
-        OLFC.SaveAs(EoFY, Filename)
+        Dim OptLib As New OptionsLibraryWPFClass
+        OptLib.SaveAs(EoFY, Filename)
 
         ' Dates advance only after the archive file is written. CreateEoFY has already filtered by
         ' the old period, so moving these lines earlier would archive the wrong year.

@@ -294,8 +294,7 @@ Public Class NumericDialControl : Inherits Control
 
     Private Sub DrawBackground()
         Dim ThisBorder As New Rect(New Point(0, 0), New Size(ActualWidth, ActualHeight))
-        Dim MyBorder As New Thickness
-        MyBorder = BorderThickness
+        Dim MyBorder As Thickness = BorderThickness
         ' Only the top border thickness sets the pen width for the whole frame.
         DC.DrawRectangle(DialBrush, New Pen(BorderBrush, MyBorder.Top), ThisBorder)
         DC.DrawRectangle(DialHighlightBrush, Nothing, SelectBoxRect)
