@@ -333,15 +333,14 @@ Public Class CourtClass
     End Function
 
     Public Sub RemovePlayer(ByVal Index As Integer)
-        ' An out-of-range index is ignored. As the Player setters do, the start is checked again.
-        If Index >= 0 And Index < PlayersArray.Length Then
-            PlayersArray(Index) = Nothing
-            CheckCanStartGame()
-            NotifyPropertyChanged("Player" & Index)
-            NotifyPropertyChanged(If(Index < 2, "TeamA", "TeamB"))
-            NotifyPropertyChanged("Players")
-            RaiseEvent PlayersChanged(Me)
-        End If
+        ' An out-of-range index is ignored. The slot is cleared through its Player setter, so the
+        ' start is checked again and the change announced.
+        Select Case Index
+            Case 0 : Player0 = Nothing
+            Case 1 : Player1 = Nothing
+            Case 2 : Player2 = Nothing
+            Case 3 : Player3 = Nothing
+        End Select
     End Sub
 
     Public Sub ResetCourt()
